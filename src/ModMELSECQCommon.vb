@@ -6,6 +6,26 @@ Module ModMELSECQCommon
     Public G_DeviceCodeBinHex(GC_DeviceMaxCnt) As String
     Public G_DeviceCnt As Integer = 0
     Public Const GC_3E_HeaderLength As Integer = 11
+    Public Const GC_MCPROTOCOL_1E As Integer = 0
+    Public Const GC_MCPROTOCOL_3E As Integer = 1
+    Public Const GC_MCPROTOCOL_4E As Integer = 2
+    Public G_PROTOCOLSelect As Integer = GC_MCPROTOCOL_1E
+    ''' <summary>
+    ''' The simulated memory of one protocol: a 32-word read window and a 16-word write window,
+    ''' each on a 1E device code (G_MelsecDevCode) from its start number; the data arrays are 1-based.
+    ''' </summary>
+    Public Structure GT_DispDeviceDef
+        Dim intDevCodeRD As Integer
+        Dim intStartDevNoRD As Integer
+        Dim intPLCMEMRD_Data() As Integer
+        Dim intDevCodeWR As Integer
+        Dim intStartDevNoWR As Integer
+        Dim intPLCMEMWR_Data() As Integer
+    End Structure
+    Public G_DispDeviceDef(3) As GT_DispDeviceDef
+    '受信バッファ
+    Public Loc_bytPLCdata(2049) As Byte
+    Public Loc_bytPLCdataLen As Integer
 
 
     Public Sub DoInitMelsecProtocol()
@@ -26,6 +46,13 @@ Module ModMELSECQCommon
             ' The first empty symbol ends the table, so the count covers only the entries before
             ' it (14 with the lists below).
             If G_MelsecDevSHUBETU(i1) = "" Then Exit For Else G_MelsecDevSHUBETUCnt += 1
+        Next i1
+        For i1 As Integer = 1 To 3
+            With G_DispDeviceDef(i1)
+                .intDevCodeRD = G_MelsecDevCodeDefault : .intStartDevNoRD = 0
+                .intDevCodeWR = G_MelsecDevCodeDefault : .intStartDevNoWR = 0
+                ReDim .intPLCMEMRD_Data(32), .intPLCMEMWR_Data(16)
+            End With
         Next i1
     End Sub
 
@@ -289,6 +316,15 @@ Module ModMELSECQCommon
         Return sRET
     End Function
 
+    ''' <summary>
+    ''' 3E/4E binary batch word read (command 0401) after DoRetHEAD: network 00, PC FF, I/O 03FF,
+    ''' station 00, 12 bytes following, timer 0010.
+    ''' </summary>
+    Public Function DoRetPLCComand_ReadDevice(ByVal iDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
+        Return DoRetHEAD() & "00" & "FF" & "FF03" & "00" & "0C00" & "1000" & "0104" & "0000" & DoRetBINMODEPLCAdr_ByInt(iStartAdr) &
+            DoRetPLCDeviceCode_BinHex(iDeviceWord) & DoRetBINMODEPLCDATA_1WORD_ByInt(iNumWord)
+    End Function
+
     Public Function DoRet3EFRAMEHEAD() As String
         Dim sRET As String
         sRET = "5000"
@@ -300,7 +336,7 @@ Module ModMELSECQCommon
         ' 0, and a negative count also resets to 0.
         G_4ESeqCnt += 1
         If G_4ESeqCnt < 1 Or G_4ESeqCnt > 9999 Then G_4ESeqCnt = 0
-        sSEQ = DoRetHex4(G_4ESeqCnt)
+        sSEQ = DoRetHex4BigEndian(G_4ESeqCnt)
         ' Serial 1 gives "5400" & "0100" & "0000".
         sRET = "5400" & DoRetBINMODEPLCDATA_1WORD(sSEQ) & "0000"
         Return sRET

@@ -108,7 +108,7 @@ Module ModMELSECQ_1E
         ' Start address as 3 little-endian bytes plus "00": 100 gives "640000" then "00".
         sAdr = DoRetBINMODEPLCAdr_ByInt(iStartAdr) & "00"
         sNumWord = DoRetBINMODEPLCDATA_1WORD_ByInt(iNumWord)
-        iDevCode = DoConvertDeviceWord2DeviceCode(iDeviceWord)
+        iDevCode = DoConvertDeviceWord2DeviceCodeMELSEC(iDeviceWord)
         sDevCode = DoRetHex4LittleEndian(iDevCode)
         sRet = "01FF0A00" & sAdr & sDevCode & sNumWord
         Return sRet

@@ -17,6 +17,13 @@ Module ModMain
     Public G_Debug As Integer
     Public G_WinMaximizeFlag As Integer
     Public G_MaxLine_Listbox As Integer
+    Public Sub Main()
+        Init()
+        DoLog4Net(9, "")
+        DoInitMelsecProtocol()
+        DoInitAutoData()
+        Application.Run(New FrmMain)
+    End Sub
     Public Sub Init()
         ' G_MyPath must be set first because InitDefault builds the SYSTEM.INI path from it.
         G_MyPath = KSPMyAppDir()
