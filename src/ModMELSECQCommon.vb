@@ -494,7 +494,7 @@ Module ModMELSECQCommon
         Dim sWK As String, isLen As Integer
         isLen = sPLCHexAll.Length
         If isLen < intPnt Then Return 0
-        If isLen - intPnt + 1 < 4 Then Return 0
+        If isLen - intPnt < 4 Then Return 0
         sWK = sPLCHexAll.Substring(intPnt + 2, 2) & sPLCHexAll.Substring(intPnt, 2)
         Dim iRet As Integer
         iRet = DoRetHexVal(sWK)

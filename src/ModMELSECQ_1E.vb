@@ -5,7 +5,7 @@ Module ModMELSECQ_1E
     Public Function DoConvertDeviceWord2DeviceCodeMELSEC(ByVal iDeviceWord As String) As Integer
         Dim sWK As String, iRET As Integer
         sWK = iDeviceWord.Trim
-        iRET = DoCheckDeviceWordMELSEC(iDeviceWord)
+        iRET = DoCheckDeviceWordMELSEC(sWK)
         If iRET = 0 Then iRET = G_MelsecDevCodeDefault
         DoConvertDeviceWord2DeviceCodeMELSEC = iRET
     End Function

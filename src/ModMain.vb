@@ -47,8 +47,8 @@ Module ModMain
     End Sub
     Public Sub DoSetCenterForm(ByRef Fm As System.Windows.Forms.Form, ByRef Pn As Panel)
 
-        Fm.Top = G_PosX_Adjust
-        Fm.Left = G_PosY_Adjust
+        Fm.Top = G_PosY_Adjust
+        Fm.Left = G_PosX_Adjust
         Fm.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedSingle
         ' The window fills the primary screen less 10 pixels each way.
         Fm.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width - 10

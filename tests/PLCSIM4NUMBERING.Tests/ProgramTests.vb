@@ -160,6 +160,7 @@ Public Class ProgramTests
         Try
             DoSelectMCProtocol(GC_MCPROTOCOL_1E)
             Assert.Equal("01FF0A0064000000" & "2044" & "0300", DoMELSECQ_RetReadDCmd("D", 100, 3))
+            Assert.Equal({4660, 0}, {DoRetBINMODEPLCVAL_1WORDSUB("ABCD3412", 4), DoRetBINMODEPLCVAL_1WORDSUB("ABCD341", 4)})
             DoSelectMCProtocol(GC_MCPROTOCOL_3E)
             Assert.Equal("500000FFFF03000C00100001040000640000A80300", DoMELSECQ_RetReadDCmd("D", 100, 3))
             DoSelectMCProtocol(GC_MCPROTOCOL_4E)
