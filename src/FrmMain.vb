@@ -138,19 +138,19 @@ Public Class FrmMain
         Try
             Dim listener As New TcpListener(IPAddress.Any, G_CLient1PortNo)
             listener.Start()
-            DoAddList("LISTEN " & G_CLient1PortNo, 1)
+            DoAddList("LISTEN " & G_CLient1PortNo, GT_Log4Net.InfoLog)
             Do
                 Using client As TcpClient = Await listener.AcceptTcpClientAsync()
                     Await DoServeClient(client)
                 End Using
             Loop
         Catch ex As Exception
-            DoAddList("LISTEN ERROR " & ex.Message, 4)
+            DoAddList("LISTEN ERROR " & ex.Message, GT_Log4Net.ErrorLog)
         End Try
     End Sub
     Private Async Function DoServeClient(ByVal client As TcpClient) As Task
         Dim sPeer As String = client.Client.RemoteEndPoint.ToString, intLen As Integer, bytAns As Byte()
-        DoAddList("CONNECT " & sPeer, 1)
+        DoAddList("CONNECT " & sPeer, GT_Log4Net.InfoLog)
         DoMelsecDataClear()
         Try
             Dim stream As NetworkStream = client.GetStream()
@@ -162,9 +162,9 @@ Public Class FrmMain
                 If bytAns.Length > 0 Then Await stream.WriteAsync(bytAns, 0, bytAns.Length)
             Loop
         Catch ex As IOException
-            DoAddList("ERROR " & sPeer & " " & ex.Message, 4)
+            DoAddList("ERROR " & sPeer & " " & ex.Message, GT_Log4Net.ErrorLog)
         End Try
-        DoAddList("DISCONNECT " & sPeer, 1)
+        DoAddList("DISCONNECT " & sPeer, GT_Log4Net.InfoLog)
     End Function
     ''' <summary>
     ''' Judges the bytes gathered in Loc_bytPLCdata with DoCheckIf1E: an incomplete frame waits, a bad one
@@ -176,7 +176,7 @@ Public Class FrmMain
         If intRet = -1 Then Return New Byte() {}
         sRecv = BitConverter.ToString(Loc_bytPLCdata, 0, Loc_bytPLCdataLen)
         If intRet = -99 Then
-            DoAddList("RECV NG " & sRecv, 2)
+            DoAddList("RECV NG " & sRecv, GT_Log4Net.WarnLog)
         Else
             sAns = DoAnalyze1E(Loc_bytPLCdata, Loc_bytPLCdataLen)
             DoAddList("RECV " & sRecv)

@@ -4,10 +4,9 @@ Module ModAutoData
     Public Const GC_AUTODATA_NUMDAT As Integer = 100
     Public G_AutoData_Interval As Integer = 0
     ''' <summary>
-    ''' Rows 1 to 100 and columns 1 to 32 are used and index 0 is never touched; these literal
-    ''' bounds must match the two constants.
+    ''' Rows 1 to 100 and columns 1 to 32 are used and index 0 is never touched.
     ''' </summary>
-    Public G_AutoData(100, 32) As Integer
+    Public G_AutoData(GC_AUTODATA_NUMDAT, GC_AUTODATA_NUMREG) As Integer
     Public G_AutoDataCnt As Integer = 0
     Public G_DataAutoUpdateFlg As Integer = 0
     Public Sub DoInitAutoData()

@@ -14,18 +14,17 @@ Module ModLog4Net
     End Enum
 
     ''' <summary>
-    ''' Matches on literal numbers: 5 (DebugLog) logs nothing, and 9 writes a fixed start message
-    ''' and ignores sMsg.
+    ''' 5 (DebugLog) logs nothing, and 9 writes a fixed start message and ignores sMsg.
     ''' </summary>
     Public Sub DoLog4Net(ByVal intSelectNo As Integer, ByVal sMsg As String)
         Select Case intSelectNo
-            Case 1
+            Case GT_Log4Net.InfoLog
                 log.Info(sMsg)
-            Case 2
+            Case GT_Log4Net.WarnLog
                 log.Warn(sMsg)
-            Case 3
+            Case GT_Log4Net.FatalLog
                 log.Fatal(sMsg)
-            Case 4
+            Case GT_Log4Net.ErrorLog
                 log.Error(sMsg)
             Case 9
                 log.Debug("Program Started")

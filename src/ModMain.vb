@@ -36,7 +36,7 @@ Module ModMain
         sSEC = "SYSTEM"
         G_MyLOGLevelNow = Val(KSPDoGetIniString(sSEC, "LogLevel", "5", sINIFILE))
         G_WinMaximizeFlag = Val(KSPDoGetIniString(sSEC, "DISPMAX", "1", sINIFILE))
-        G_MaxLine_Listbox = Val(KSPDoGetIniString(sSEC, "MAXLINE_LISTBOX", 1000.ToString, sINIFILE))
+        G_MaxLine_Listbox = Val(KSPDoGetIniString(sSEC, "MAXLINE_LISTBOX", GC_MAXLINE_LISTBOX.ToString, sINIFILE))
         ' Limits the list length to 100..10000; a non-numeric value reads as 0 and becomes 100.
         If G_MaxLine_Listbox < 100 Then G_MaxLine_Listbox = 100
         If G_MaxLine_Listbox > 10000 Then G_MaxLine_Listbox = 10000
