@@ -69,7 +69,7 @@ Module ModMELSECQCommon
     Public G_MelsecDevCode(GC_MelsecDevSHUBETUMax) As Integer
     Public G_MelsecDevSHUBETUCnt As Integer = 0
     Public G_MelsecDevSHUBETUDefault As String = "D"
-    Public G_MelsecDevCodeDefault As Integer = 17440
+    Public G_MelsecDevCodeDefault As Integer = &H4420
     Private Loc_sZERO As String = "000000"
 
     ''' <summary>
