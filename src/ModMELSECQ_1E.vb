@@ -104,7 +104,7 @@ Module ModMELSECQ_1E
         DoCheckIf1E = intCKRet
     End Function
     Public Function DoMELSECQ_1E_RetReadDCmd(ByVal iDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
-        Dim sRet As String, sDevName As String, sAdr As String, sDevCode As String, sNumWord As String, iDevCode As Integer
+        Dim sRet As String, sAdr As String, sDevCode As String, sNumWord As String, iDevCode As Integer
         ' Start address as 3 little-endian bytes plus "00": 100 gives "640000" then "00".
         sAdr = DoRetBINMODEPLCAdr_ByInt(iStartAdr) & "00"
         sNumWord = DoRetBINMODEPLCDATA_1WORD_ByInt(iNumWord)
