@@ -287,18 +287,18 @@ Module ModMELSECQCommon
     ''' <summary>
     ''' 3E and 4E share one read builder; an unknown protocol uses the 1E form.
     ''' </summary>
-    Public Function DoMELSECQ_RetReadDCmd(ByVal iDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
+    Public Function DoMELSECQ_RetReadDCmd(ByVal sDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
         Dim sRet As String
         sRet = ""
         Select Case G_PROTOCOLSelect
             Case GC_MCPROTOCOL_3E
-                sRet = DoRetPLCComand_ReadDevice(iDeviceWord, iStartAdr, iNumWord)
+                sRet = DoRetPLCComand_ReadDevice(sDeviceWord, iStartAdr, iNumWord)
             Case GC_MCPROTOCOL_4E
-                sRet = DoRetPLCComand_ReadDevice(iDeviceWord, iStartAdr, iNumWord)
+                sRet = DoRetPLCComand_ReadDevice(sDeviceWord, iStartAdr, iNumWord)
             Case GC_MCPROTOCOL_1E
-                sRet = DoMELSECQ_1E_RetReadDCmd(iDeviceWord, iStartAdr, iNumWord)
+                sRet = DoMELSECQ_1E_RetReadDCmd(sDeviceWord, iStartAdr, iNumWord)
             Case Else
-                sRet = DoMELSECQ_1E_RetReadDCmd(iDeviceWord, iStartAdr, iNumWord)
+                sRet = DoMELSECQ_1E_RetReadDCmd(sDeviceWord, iStartAdr, iNumWord)
         End Select
         Return sRet
     End Function
@@ -320,9 +320,9 @@ Module ModMELSECQCommon
     ''' 3E/4E binary batch word read (command 0401) after DoRetHEAD: network 00, PC FF, I/O 03FF,
     ''' station 00, 12 bytes following, timer 0010.
     ''' </summary>
-    Public Function DoRetPLCComand_ReadDevice(ByVal iDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
+    Public Function DoRetPLCComand_ReadDevice(ByVal sDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
         Return DoRetHEAD() & "00" & "FF" & "FF03" & "00" & "0C00" & "1000" & "0104" & "0000" & DoRetBINMODEPLCAdr_ByInt(iStartAdr) &
-            DoRetPLCDeviceCode_BinHex(iDeviceWord) & DoRetBINMODEPLCDATA_1WORD_ByInt(iNumWord)
+            DoRetPLCDeviceCode_BinHex(sDeviceWord) & DoRetBINMODEPLCDATA_1WORD_ByInt(iNumWord)
     End Function
 
     Public Function DoRet3EFRAMEHEAD() As String

@@ -2,9 +2,9 @@ Module ModMELSECQ_1E
     ''' <summary>
     ''' A device word not found in the table maps to G_MelsecDevCodeDefault.
     ''' </summary>
-    Public Function DoConvertDeviceWord2DeviceCodeMELSEC(ByVal iDeviceWord As String) As Integer
+    Public Function DoConvertDeviceWord2DeviceCodeMELSEC(ByVal sDeviceWord As String) As Integer
         Dim sWK As String, iRET As Integer
-        sWK = iDeviceWord.Trim
+        sWK = sDeviceWord.Trim
         iRET = DoCheckDeviceWordMELSEC(sWK)
         If iRET = 0 Then iRET = G_MelsecDevCodeDefault
         DoConvertDeviceWord2DeviceCodeMELSEC = iRET
@@ -103,12 +103,12 @@ Module ModMELSECQ_1E
         End If
         DoCheckIf1E = intCKRet
     End Function
-    Public Function DoMELSECQ_1E_RetReadDCmd(ByVal iDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
+    Public Function DoMELSECQ_1E_RetReadDCmd(ByVal sDeviceWord As String, ByVal iStartAdr As Integer, ByVal iNumWord As Integer) As String
         Dim sRet As String, sAdr As String, sDevCode As String, sNumWord As String, iDevCode As Integer
         ' Start address as 3 little-endian bytes plus "00": 100 gives "640000" then "00".
         sAdr = DoRetBINMODEPLCAdr_ByInt(iStartAdr) & "00"
         sNumWord = DoRetBINMODEPLCDATA_1WORD_ByInt(iNumWord)
-        iDevCode = DoConvertDeviceWord2DeviceCodeMELSEC(iDeviceWord)
+        iDevCode = DoConvertDeviceWord2DeviceCodeMELSEC(sDeviceWord)
         sDevCode = DoRetHex4LittleEndian(iDevCode)
         sRet = "01FF0A00" & sAdr & sDevCode & sNumWord
         Return sRet
